@@ -34,7 +34,8 @@ Partial Class PictureFilmstrip
         Me.FilmstripPanel.Dock = System.Windows.Forms.DockStyle.Fill
         Me.FilmstripPanel.Location = New System.Drawing.Point(0, 0)
         Me.FilmstripPanel.Name = "FilmstripPanel"
-        Me.FilmstripPanel.Size = New System.Drawing.Size(150, 150)
+        Me.FilmstripPanel.Padding = New System.Windows.Forms.Padding(5, 5, 5, 0)
+        Me.FilmstripPanel.Size = New System.Drawing.Size(384, 136)
         Me.FilmstripPanel.TabIndex = 0
         '
         'PictureFilmstrip
@@ -42,8 +43,10 @@ Partial Class PictureFilmstrip
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.Controls.Add(Me.FilmstripPanel)
+        Me.DoubleBuffered = True
         Me.Margin = New System.Windows.Forms.Padding(0)
         Me.Name = "PictureFilmstrip"
+        Me.Size = New System.Drawing.Size(384, 136)
         Me.ResumeLayout(False)
 
     End Sub

@@ -130,6 +130,8 @@ Public Class PictureFilmstrip
             FilmstripPanel.Controls.Clear()
             pictureBoxNumber = 0
             pictureBoxOffset = FilmstripPanel.Padding.Right
+            iSelectedIndex = -1
+            sSelectedImageLocation = ""
         Catch ex As Exception
         Finally
             LoadThumbnails.Set()
@@ -145,7 +147,7 @@ Public Class PictureFilmstrip
         Dim pb As New PictureBox
         Dim lbl As New Label
 
-        folderparts = ImagePath.Split("\")
+        folderparts = ImagePath.Split(Path.DirectorySeparatorChar)
 
         'Create Panel to contain PictureBox and add to FilmstripPanel
         pnl.Name = "Panel" & pictureBoxNumber

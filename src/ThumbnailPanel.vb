@@ -223,9 +223,9 @@ Public Class ThumbnailPanel
         Dim pb As New PictureBox()
         Dim lbl As New Label()
 
-        ' The label shows the text after the last backslash; a path with no backslash is shown
+        ' The label shows the text after the last directory separator; a path with none is shown
         ' whole.
-        folderparts = ImagePath.Split("\"c)
+        folderparts = ImagePath.Split(IO.Path.DirectorySeparatorChar)
 
         ' All names use the number before it is incremented, e.g. the third picture gets
         ' "OuterPanel2", "Panel2", "2" and "Label2".
