@@ -320,7 +320,7 @@ Public Class PictureFilmstrip
             ImageLocation = GetLabel(pb).Tag.ToString ' label tag contains full path to image
 
             fs = New FileStream(ImageLocation, FileMode.Open, FileAccess.Read)
-            img = Image.FromStream(fs, True, False)
+            img = Image.FromFile(ImageLocation, True) ' from the file: Mono keeps no EXIF tags of a stream's image
 
             ' Set picture box tooltip to natural size, date picture was taken and file size.
             strToolTipText = "Dimensions: " & CStr(img.Width) & " x " & CStr(img.Height) & vbNewLine & _

@@ -423,8 +423,9 @@ Public Class ThumbnailPanel
                 ' load the picture box
                 '---------------------
                 fs = New IO.FileStream(sFileName, IO.FileMode.Open, IO.FileAccess.Read)
-                ' Uses embedded colour management and skips full validation of the image data.
-                img = Image.FromStream(fs, True, False)
+                ' Uses embedded colour management; read from the file, as Mono's libgdiplus keeps no
+                ' EXIF tags of an image read from a stream.
+                img = Image.FromFile(sFileName, True)
 
                 sToolTip = "Dimensions: " & img.Width & " x " & img.Height & vbCrLf & _
                            "Date Picture Taken: " & Format(EXIF.GetDateTime(img), sDateTimeFormat.Replace("mm", "mm:ss")) & vbCrLf & _
