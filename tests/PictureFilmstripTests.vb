@@ -25,9 +25,9 @@ Public Class PictureFilmstripTests
     End Sub
 
     <Fact>
-    Public Sub AddPicture_LoadsThumbnailAndToolTipWithoutDate()
+    Public Sub AddPicture_LoadsThumbnailAndToolTip()
         Dim sFolder As String = NewFolder()
-        Dim sFile As String = MakeImage(sFolder, "wide.png", 300, 100, ImageFormat.Png)
+        Dim sFile As String = MakeJpegWithDate(sFolder, "wide.jpg", 300, 100, "2020:02:29 08:05:09")
         Dim fs As New PictureFilmstrip()
         fs.DateTimeFormat = "yyyy-MM-dd HH:mm"
         Using frm As Form = ShowOnForm(fs)
@@ -36,8 +36,8 @@ Public Class PictureFilmstripTests
             Assert.True(WaitFor(Function() pb.Image IsNot Nothing AndAlso ToolTipOf(fs, Cell(fs, 0, "Label")) <> ""))
 
             Assert.Equal(Math.Max(pb.Width, pb.Height), pb.Image.Width)
-            Dim sExpected As String = "Dimensions: 300 x 100" & vbCrLf & "Date Picture Taken: 0001-01-01 00:00:00" & vbCrLf & _
-                                      "Type: PNG Image" & vbCrLf & "Size: " & EXIF.GetFileSizeString(New FileInfo(sFile).Length)
+            Dim sExpected As String = "Dimensions: 300 x 100" & vbCrLf & "Date Picture Taken: 2020-02-29 08:05:09" & vbCrLf & _
+                                      "Type: JPEG Image" & vbCrLf & "Size: " & EXIF.GetFileSizeString(New FileInfo(sFile).Length)
             Assert.Equal(sExpected, ToolTipOf(fs, pb))
             Assert.Equal(sExpected, ToolTipOf(fs, Cell(fs, 0, "Panel")))
         End Using
