@@ -124,7 +124,15 @@ Partial Public Class PictureFilmStrip
         ' Walk backwards so RemoveAt does not shift the controls still to be visited.
         For I As Integer = Me.FilmStripPanel.Controls.Count - 1 To 0 Step -1
             If Not TypeOf FilmStripPanel.Controls(I) Is ScrollBar Then
+                ' The removed control is disposed with its thumbnail and label font.
+                Dim ctl As Control = FilmStripPanel.Controls(I)
                 FilmStripPanel.Controls.RemoveAt(I)
+                For Each child As Control In ctl.Controls
+                    If TypeOf child Is PictureBox AndAlso Not CType(child, PictureBox).Image Is Nothing Then CType(child, PictureBox).Image.Dispose()
+                Next
+                Dim fnt As Font = IIf(TypeOf ctl Is Label, ctl.Font, Nothing)
+                ctl.Dispose()
+                If Not fnt Is Nothing Then fnt.Dispose()
             End If
         Next
         'reset picture number, offset and selection
@@ -188,10 +196,10 @@ Partial Public Class PictureFilmStrip
         iPictureBoxWidth = iPictureBoxHeight
         'size the panel
         panel.Size = New Size(iPictureBoxWidth, iPictureBoxHeight)
-        'position the panel
-        panel.Location = New Point(pictureBoxOffset, FilmStripPanel.Padding.Top)
+        'position the panel, shifted by the scroll position as the offset is from the strip's start
+        panel.Location = New Point(pictureBoxOffset - FilmStripPanel.HorizontalScroll.Value, FilmStripPanel.Padding.Top)
         'size the label
-        label.Location = New Point(pictureBoxOffset, panel.Location.Y + panel.Height + label.Margin.Top)
+        label.Location = New Point(panel.Location.X, panel.Location.Y + panel.Height + label.Margin.Top)
         ' The label is one text line tall plus the 2-pixel bottom padding and 1.
         label.Size = New System.Drawing.Size(iPictureBoxWidth, label.Font.Height + label.Padding.Bottom + 1)
 
@@ -320,10 +328,11 @@ Partial Public Class PictureFilmStrip
                             IIf(EXIF.GetImageFileType(img) <> "", "Type: " & UCase(EXIF.GetImageFileType(img)) & " Image" & vbNewLine, "") & _
                             "Size: " & EXIF.GetFileSizeString(imgfilestream.Length)
 
-                'set tooltips
-                ToolTip1.SetToolTip(pb, sToolTip)
-                ToolTip1.SetToolTip(GetPanel(pb), sToolTip)
-                ToolTip1.SetToolTip(GetLabel(pb), sToolTip)
+                'set tooltips on the UI thread
+                Dim setToolTip As New Action(Of Control, String)(AddressOf ToolTip1.SetToolTip)
+                Invoke(setToolTip, pb, sToolTip)
+                Invoke(setToolTip, GetPanel(pb), sToolTip)
+                Invoke(setToolTip, GetLabel(pb), sToolTip)
 
 
                 ' Sleep(0) gives up the rest of the time slice to other ready threads.
@@ -342,8 +351,8 @@ Partial Public Class PictureFilmStrip
                 End If
 
                 Threading.Thread.Sleep(0)
-                ' Display it.
-                SetPictureBoxImage(pb, thumb)
+                ' Display it, on the UI thread.
+                Invoke(New Action(Of PictureBox, Image)(AddressOf SetPictureBoxImage), pb, thumb)
             Catch ex As Exception
                 ' Fail.  
             Finally
@@ -377,12 +386,16 @@ Partial Public Class PictureFilmStrip
 
     End Sub
     Private Sub LoadThumbnailsAsyncHelper()
-        ' A picture whose load failed still has no image, so a later call tries it again.
-        For I As Integer = 0 To pictureBoxNumber - 1
-            Dim picb As PictureBox = Me.GetPictureBox(I)
-            If picb.Image Is Nothing Then LoadPictureBox(picb)
-            Threading.Thread.Sleep(0)
-        Next
+        ' A picture whose load failed still has no image, so a later call tries it again. A
+        ' picture removed meanwhile ends the pass.
+        Try
+            For I As Integer = 0 To pictureBoxNumber - 1
+                Dim picb As PictureBox = Me.GetPictureBox(I)
+                If picb.Image Is Nothing Then LoadPictureBox(picb)
+                Threading.Thread.Sleep(0)
+            Next
+        Catch ex As Exception
+        End Try
     End Sub
     ''' <summary>
     ''' Valid indexes run from 0 to PictureCount - 1.

@@ -126,8 +126,19 @@ Public Class PictureFilmstrip
         Try
             LoadThumbnails.WaitOne()
 
-            ' Remove all picture boxes from the FilmstripPanel
+            ' Remove all picture boxes from the FilmstripPanel and dispose them with their
+            ' thumbnails and label fonts.
+            Dim removed(FilmstripPanel.Controls.Count - 1) As Control
+            FilmstripPanel.Controls.CopyTo(removed, 0)
             FilmstripPanel.Controls.Clear()
+            For Each ctl As Control In removed
+                For Each child As Control In ctl.Controls
+                    If TypeOf child Is PictureBox AndAlso Not CType(child, PictureBox).Image Is Nothing Then CType(child, PictureBox).Image.Dispose()
+                Next
+                Dim fnt As Font = IIf(TypeOf ctl Is Label, ctl.Font, Nothing)
+                ctl.Dispose()
+                If Not fnt Is Nothing Then fnt.Dispose()
+            Next
             pictureBoxNumber = 0
             pictureBoxOffset = FilmstripPanel.Padding.Right
             iSelectedIndex = -1
@@ -182,10 +193,11 @@ Public Class PictureFilmstrip
 
         ' Size the panel as a square and place it at the current offset.
         pnl.Size = New Size(iPictureBoxWidth, iPictureBoxHeight)
-        pnl.Location = New Point(pictureBoxOffset, FilmstripPanel.Padding.Top)
+        ' The offset is from the strip's start, so it is shifted by the scroll position.
+        pnl.Location = New Point(pictureBoxOffset - FilmstripPanel.HorizontalScroll.Value, FilmstripPanel.Padding.Top)
 
         ' Place the label below the panel with the same width.
-        lbl.Location = New Point(pictureBoxOffset, pnl.Location.Y + pnl.Height + lbl.Margin.Top)
+        lbl.Location = New Point(pnl.Location.X, pnl.Location.Y + pnl.Height + lbl.Margin.Top)
         lbl.Size = New Size(iPictureBoxWidth, lbl.Font.Height + lbl.Padding.Bottom + 1)
 
         ' Increasing the offset accounts for the padding and margins of each picture box object.
@@ -205,6 +217,8 @@ Public Class PictureFilmstrip
 
         If LoadThumbNail Then
             Dim thrdLoadThumbNail As New Thread(AddressOf LoadPictureBox)
+            thrdLoadThumbNail.IsBackground = True
+            thrdCollection.Add(thrdLoadThumbNail)
             thrdLoadThumbNail.Start(pb)
         End If
 
@@ -347,11 +361,12 @@ Public Class PictureFilmstrip
             ' same priority level.
             Thread.Sleep(0)
 
-            'Assign image resized to the size of the picture box to the picture box.
+            'Assign image resized to the size of the picture box to the picture box, on the UI
+            'thread; without a resized image a copy is used, as the original is disposed below.
             If Not thumbNailImage Is Nothing Then
-                SetPictureBoxImage(pb, thumbNailImage)
+                Invoke(New PictureBoxImageMethod(AddressOf SetPictureBoxImage), New Object() {pb, thumbNailImage})
             Else
-                SetPictureBoxImage(pb, img)
+                Invoke(New PictureBoxImageMethod(AddressOf SetPictureBoxImage), New Object() {pb, New Bitmap(img)})
             End If
 
             ' We don't want one picture to hog too much CPU time

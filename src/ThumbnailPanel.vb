@@ -40,8 +40,8 @@ Public Class ThumbnailPanel
 
     Private thrdLoadThumbNails As Threading.Thread
     ''' <summary>
-    ''' VB Collection, so indexing is 1-based and the loops run 1 To Count; only threads started by
-    ''' LoadThumbnailsAsync are added.
+    ''' VB Collection, so indexing is 1-based and the loops run 1 To Count; the loader threads
+    ''' started by AddPicture and LoadThumbnailsAsync are added.
     ''' </summary>
     Private thrdCollection As Collection
 
@@ -199,8 +199,22 @@ Public Class ThumbnailPanel
             ' If a loader holds the event, this blocks until its Finally releases it; the Set in
             ' Finally leaves the event signalled for the next load.
             LoadThumbnails.WaitOne()
+            ' The removed cells are disposed with their images and label fonts.
+            Dim cells(pnlThumbnail.Controls.Count - 1) As Control
+            pnlThumbnail.Controls.CopyTo(cells, 0)
             pnlThumbnail.Controls.Clear()
+            For Each cell As Control In cells
+                Dim fonts As New List(Of Font)
+                For Each part As Control In cell.Controls
+                    If TypeOf part Is PictureBox AndAlso Not CType(part, PictureBox).Image Is Nothing Then CType(part, PictureBox).Image.Dispose()
+                    If TypeOf part Is Label Then fonts.Add(part.Font)
+                Next
+                cell.Dispose()
+                fonts.ForEach(Sub(f) f.Dispose())
+            Next
             pictureBoxNumber = 0
+            iSelectedIndex = -1
+            sSelectedImageLocation = ""
         Catch ex As Exception
         Finally
             LoadThumbnails.Set()
@@ -280,8 +294,10 @@ Public Class ThumbnailPanel
         pictureBoxNumber += 1
 
         If LoadThumbNail Then
-            ' One thread per picture; it is not background and is not tracked in thrdCollection.
+            ' One background thread per picture, tracked in thrdCollection so RemoveAllPictures ends it.
             Dim thLoad As New Thread(AddressOf LoadPictureBox)
+            thLoad.IsBackground = True
+            thrdCollection.Add(thLoad)
             thLoad.Start(pb)
         End If
 
@@ -441,15 +457,16 @@ Public Class ThumbnailPanel
                 ' Sleep(0) gives up the rest of the time slice to other ready threads between the
                 ' heavy steps.
                 Thread.Sleep(0)
-                ' Target size is the longer side of the box; the original image is shown if
-                ' resizing returns Nothing.
+                ' Target size is the longer side of the box; a copy of the original image is shown
+                ' if resizing returns Nothing, as the original is disposed below.
                 Dim imgResized As Image = EXIF.ResizeImage(img, Math.Max(pb.Height, pb.Width))
                 Thread.Sleep(0)
 
+                ' The picture box belongs to the UI thread, so the image is set through Invoke too.
                 If Not imgResized Is Nothing Then
-                    SetPictureBoxImage(pb, imgResized)
+                    Me.Invoke(New PictureBoxImageMethod(AddressOf SetPictureBoxImage), pb, imgResized)
                 Else
-                    SetPictureBoxImage(pb, img)
+                    Me.Invoke(New PictureBoxImageMethod(AddressOf SetPictureBoxImage), pb, New Bitmap(img))
                 End If
                 Thread.Sleep(0)
 

@@ -101,9 +101,11 @@ Public Class PictureFilmstripTests
             Next
             fs.LoadThumbnailsAsync()
             fs.SelectedIndex = 1
+            Dim pnl As Control = Cell(fs, 1, "Panel")
             fs.RemoveAllPictures()
 
             Assert.Equal({-1, 0, 0}, {fs.SelectedIndex, fs.PictureCount, fs.Controls(0).Controls.Count})
+            Assert.True(pnl.IsDisposed)
             Assert.Equal("", fs.SelectedImageLocation)
 
             ' A new first cell starts again at the strip's left.

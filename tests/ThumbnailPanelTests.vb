@@ -104,9 +104,11 @@ Public Class ThumbnailPanelTests
                 tp.AddPicture(MakeImage(sFolder, i & ".jpg", 900, 700, ImageFormat.Jpeg), False)
             Next
             tp.LoadThumbnailsAsync()
+            Dim cell0 As Control = tp.Controls(0).Controls("OuterPanel0")
             tp.RemoveAllPictures()
 
             Assert.Equal(0, tp.PictureCount)
+            Assert.True(cell0.IsDisposed)
             Assert.Equal(0, tp.Controls(0).Controls.Count)
             Assert.Equal(0, tp.GetColumnCount())
 
