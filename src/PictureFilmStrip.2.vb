@@ -239,9 +239,9 @@ Partial Public Class PictureFilmStrip
     'translate a label click to a pictureboxclick
     Private Function GetPictureBox(ByVal lbl As Label) As PictureBox
         ' Mid is 1-based, so "Label12" gives "12".
-        Dim strialiased As String = Mid(lbl.Name, Len("Label") + 1)
-        If IsNumeric(strialiased) Then
-            Return CType(FilmStripPanel.Controls("Panel" & strialiased).Controls(strialiased), PictureBox)
+        Dim index As String = Mid(lbl.Name, Len("Label") + 1)
+        If IsNumeric(index) Then
+            Return CType(FilmStripPanel.Controls("Panel" & index).Controls(index), PictureBox)
         Else
             Return Nothing
         End If
@@ -249,9 +249,9 @@ Partial Public Class PictureFilmStrip
     'translate a panel click to a pictureboxclick
     Private Function GetPictureBox(ByVal pnl As Panel) As PictureBox
         ' "Panel12" gives "12", and the picture box is looked up inside this panel.
-        Dim strialiased As String = Mid(pnl.Name, Len("Panel") + 1)
-        If IsNumeric(strialiased) Then
-            Return CType(pnl.Controls(strialiased), PictureBox)
+        Dim index As String = Mid(pnl.Name, Len("Panel") + 1)
+        If IsNumeric(index) Then
+            Return CType(pnl.Controls(index), PictureBox)
         Else
             Return Nothing
         End If

@@ -97,9 +97,9 @@ Public Class ThumbnailPanel
 
         Try
 
-            ' IParent is the inner panel, so IParent.Parent is the whole outer cell, whose Y is
+            ' pnl is the inner panel, so pnl.Parent is the whole outer cell, whose Y is
             ' measured from the visible top of the scrolled area.
-            Dim IParent As Panel = GetPanel(pb)
+            Dim pnl As Panel = GetPanel(pb)
             Dim lbl As Label = GetLabel(pb)
 
             If Selected Then
@@ -107,21 +107,21 @@ Public Class ThumbnailPanel
                 ' AutoScrollPosition reads back negative but is set positive, hence Math.Abs; e.g.
                 ' scroll -300, cell at Y=-50, padding 0 gives 300 + (-50) = 250, which puts the
                 ' cell's top at the top edge.
-                If IParent.Parent.Location.Y < pnlThumbnail.Padding.Top Then
-                    pnlThumbnail.AutoScrollPosition = New System.Drawing.Point(pnlThumbnail.AutoScrollPosition.X, Math.Abs(pnlThumbnail.AutoScrollPosition.Y) + (IParent.Parent.Location.Y - pnlThumbnail.Padding.Top))
-                ElseIf IParent.Parent.Location.Y + IParent.Parent.Height > pnlThumbnail.Height - pnlThumbnail.Padding.Bottom Then
+                If pnl.Parent.Location.Y < pnlThumbnail.Padding.Top Then
+                    pnlThumbnail.AutoScrollPosition = New System.Drawing.Point(pnlThumbnail.AutoScrollPosition.X, Math.Abs(pnlThumbnail.AutoScrollPosition.Y) + (pnl.Parent.Location.Y - pnlThumbnail.Padding.Top))
+                ElseIf pnl.Parent.Location.Y + pnl.Parent.Height > pnlThumbnail.Height - pnlThumbnail.Padding.Bottom Then
                     ' Cell below the view: e.g. scroll 0, cell height 200 at Y=100, view height
                     ' 136, padding 0 gives 0 + 200 - (136 - 100) = 164, so the cell moves to Y=-64
                     ' and its bottom meets the bottom edge.
-                    pnlThumbnail.AutoScrollPosition = New System.Drawing.Point(pnlThumbnail.AutoScrollPosition.X, (Math.Abs(pnlThumbnail.AutoScrollPosition.Y) + IParent.Parent.Height) + pnlThumbnail.Padding.Bottom * 2 - (pnlThumbnail.Height - IParent.Parent.Location.Y))
+                    pnlThumbnail.AutoScrollPosition = New System.Drawing.Point(pnlThumbnail.AutoScrollPosition.X, (Math.Abs(pnlThumbnail.AutoScrollPosition.Y) + pnl.Parent.Height) + pnlThumbnail.Padding.Bottom * 2 - (pnlThumbnail.Height - pnl.Parent.Location.Y))
                 End If
 
             End If
 
-            IParent.BackColor = CType(IIf(Selected, Color.SandyBrown, Color.White), Color)
-            IParent.BorderStyle = CType(IIf(Selected, BorderStyle.FixedSingle, BorderStyle.None), BorderStyle)
+            pnl.BackColor = CType(IIf(Selected, Color.SandyBrown, Color.White), Color)
+            pnl.BorderStyle = CType(IIf(Selected, BorderStyle.FixedSingle, BorderStyle.None), BorderStyle)
             ' Keeps the picture box drawn above its backing panel.
-            IParent.SendToBack()
+            pnl.SendToBack()
 
             lbl.BackColor = CType(IIf(Selected, Color.SandyBrown, Color.White), Color)
             lbl.BorderStyle = CType(IIf(Selected, BorderStyle.FixedSingle, BorderStyle.None), BorderStyle)
@@ -147,8 +147,8 @@ Public Class ThumbnailPanel
 
     Protected Sub Panel_Click(ByVal sender As Object, ByVal e As EventArgs)
         If TypeOf sender Is Panel Then
-            Dim IParent As Panel = CType(sender, Panel)
-            Image_Click(GetPictureBox(IParent), e)
+            Dim pnl As Panel = CType(sender, Panel)
+            Image_Click(GetPictureBox(pnl), e)
         End If
     End Sub
 
@@ -422,7 +422,7 @@ Public Class ThumbnailPanel
 
         ' Runs on a worker thread with the cell's picture box as the argument.
         If TypeOf (obj) Is PictureBox Then
-            Dim delegator As New SetToolTipDelegate(AddressOf ToolTip1.SetToolTip)
+            Dim setToolTip As New SetToolTipDelegate(AddressOf ToolTip1.SetToolTip)
             Dim pb As PictureBox = CType(obj, PictureBox)
             Dim sFileName As String
             Dim fs As IO.FileStream = Nothing
@@ -450,9 +450,9 @@ Public Class ThumbnailPanel
 
                 ' The tooltip belongs to the UI thread, so the same text is set through Invoke on
                 ' all three parts of the cell.
-                Me.Invoke(delegator, pb, sToolTip)
-                Me.Invoke(delegator, GetPanel(pb), sToolTip)
-                Me.Invoke(delegator, GetLabel(pb), sToolTip)
+                Me.Invoke(setToolTip, pb, sToolTip)
+                Me.Invoke(setToolTip, GetPanel(pb), sToolTip)
+                Me.Invoke(setToolTip, GetLabel(pb), sToolTip)
 
                 ' Sleep(0) gives up the rest of the time slice to other ready threads between the
                 ' heavy steps.
