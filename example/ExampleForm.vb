@@ -30,10 +30,9 @@ Public Class ExampleForm
     ' The loaders Invoke on the controls, so they are filled once the window and its handles exist.
     Protected Overrides Sub OnShown(ByVal e As EventArgs)
         MyBase.OnShown(e)
-        Dim folder As String = sFolder
         Dim files As New List(Of String)
-        If folder <> "" AndAlso Directory.Exists(folder) Then
-            For Each sFile As String In Directory.GetFiles(folder)
+        If sFolder <> "" AndAlso Directory.Exists(sFolder) Then
+            For Each sFile As String In Directory.GetFiles(sFolder)
                 If Array.IndexOf({".jpg", ".jpeg", ".png", ".gif", ".bmp"}, Path.GetExtension(sFile).ToLower()) >= 0 Then files.Add(sFile)
             Next
             files.Sort()
@@ -44,7 +43,7 @@ Public Class ExampleForm
             Return
         End If
 
-        lblStatus.Text = files.Count & " images in " & folder
+        lblStatus.Text = files.Count & " images in " & sFolder
         For Each sFile As String In files
             thumbnails.AddPicture(sFile, False)
             filmstrip.AddPicture(sFile, True)

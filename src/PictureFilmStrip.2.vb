@@ -234,7 +234,7 @@ Partial Public Class PictureFilmStrip
     Private Function GetPictureBox(ByVal index As Integer) As PictureBox
         ' Needs an index below PictureCount. Otherwise the panel lookup returns Nothing and the
         ' chained call fails.
-        Return CType(FilmStripPanel.Controls("Panel" & CStr(index)).Controls(CStr(index)), PictureBox)
+        Return CType(FilmStripPanel.Controls("Panel" & index).Controls(CStr(index)), PictureBox)
     End Function
     'translate a label click to a pictureboxclick
     Private Function GetPictureBox(ByVal lbl As Label) As PictureBox
@@ -265,7 +265,7 @@ Partial Public Class PictureFilmStrip
 
         Try
             fs = New FileStream(ImageFileName, FileMode.Open, FileAccess.Read)
-            img = Image.FromStream(CType(fs, Stream), False, False)
+            img = Image.FromStream(fs, False, False)
             ImageSize = New Size(img.Width, img.Height)
         Catch ex As Exception
         Finally
@@ -285,7 +285,7 @@ Partial Public Class PictureFilmStrip
         Dim Thumbnail As Image.GetThumbnailImageAbort = AddressOf ThumbnailCallback
         Try
             fs = New FileStream(ImageFileName, FileMode.Open, FileAccess.Read)
-            img = Image.FromStream(CType(fs, Stream), False, False)
+            img = Image.FromStream(fs, False, False)
             GetThumbNailImage = img.GetThumbnailImage(thumbWidth, thumbHeight, Thumbnail, IntPtr.Zero)
         Catch ex As Exception
             ' Any failure to open or read the file gives Nothing.

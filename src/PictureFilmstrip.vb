@@ -337,14 +337,14 @@ Public Class PictureFilmstrip
             img = Image.FromFile(ImageLocation, True) ' from the file: Mono keeps no EXIF tags of a stream's image
 
             ' Set picture box tooltip to natural size, date picture was taken and file size.
-            strToolTipText = "Dimensions: " & CStr(img.Width) & " x " & CStr(img.Height) & vbNewLine & _
+            strToolTipText = "Dimensions: " & img.Width & " x " & img.Height & vbNewLine & _
                                     "Date Picture Taken: " & Format(EXIF.GetDateTime(img), DateTimeFormat.Replace("mm", "mm:ss")) & vbNewLine & _
                                     IIf(EXIF.GetImageFileType(img) <> "", "Type: " & UCase(EXIF.GetImageFileType(img)) & " Image" & vbNewLine, "") & _
                                     "Size: " & EXIF.GetFileSizeString(fs.Length)
 
-            Invoke(setTooltip, New Object() {DirectCast(pb, Control), strToolTipText})
-            Invoke(setTooltip, New Object() {DirectCast(GetPanel(pb), Control), strToolTipText})
-            Invoke(setTooltip, New Object() {DirectCast(GetLabel(pb), Control), strToolTipText})
+            Invoke(setTooltip, New Object() {pb, strToolTipText})
+            Invoke(setTooltip, New Object() {GetPanel(pb), strToolTipText})
+            Invoke(setTooltip, New Object() {GetLabel(pb), strToolTipText})
 
             ' We don't want one picture to hog too much CPU time
             ' so force a context switch to allow current thread
@@ -405,7 +405,7 @@ Public Class PictureFilmstrip
                     If Not thrdCollection(i) Is Nothing Then
                         Dim t As Thread = CType(thrdCollection(i), Thread)
                         If t.IsAlive Then
-                            CType(thrdCollection(i), Thread).Abort()
+                            t.Abort()
                         End If
                     End If
                 End If
@@ -435,7 +435,6 @@ Public Class PictureFilmstrip
     Private Sub LoadThumbnailsAsyncHelper()
         Dim i As Integer
         Dim pb As PictureBox
-        Dim d As DelegateSub = AddressOf LoadPictureBox
         Try
             LoadThumbnails.WaitOne()
             For i = 0 To pictureBoxNumber - 1

@@ -513,7 +513,7 @@ Public Class ThumbnailPanel
                 If Not thrdCollection.Item(iCount) Is Nothing AndAlso TypeOf (thrdCollection.Item(iCount)) Is System.Threading.Thread Then
                     Dim thread As System.Threading.Thread = CType(thrdCollection.Item(iCount), System.Threading.Thread)
                     If thread.IsAlive Then
-                        CType(thrdCollection.Item(iCount), System.Threading.Thread).Abort()
+                        thread.Abort()
                     End If
                 End If
             Next
